@@ -51,7 +51,7 @@ Class RegisterProductCmd
             Return
         End If
         Dim assemblyDir As String = InstallerHelper.GetAssemblyDirectory()
-        Dim args As String = "import """ & fileName & """"
+        Dim args As String = "import """ & IO.Path.GetFullPath(fileName) & """"
         Dim regExe As String = InstallerHelper.GetReg()
         Dim message As String = Nothing
         If (Not InstallerHelper.ExecuteProcess(regExe, args, assemblyDir, message)) Then

@@ -21,7 +21,7 @@ Public Class ProgramTests
 
     Private Function Run(arguments As String, Optional proxyPort As Integer = 0) As Tuple(Of Integer, String)
         Dim info As New ProcessStartInfo(Path.Combine(Folder, "RegisterProductCmd.exe"), arguments) With {
-            .UseShellExecute = False, .RedirectStandardOutput = True}
+            .UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = Path.GetTempPath()}
         info.EnvironmentVariables("PATH") = Folder & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH")
         info.EnvironmentVariables("http_proxy") = "http://127.0.0.1:" & proxyPort
         Using program As Process = Process.Start(info)
@@ -107,12 +107,12 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub ImportsRegFile()
-        Dim regFile As String = Path.Combine(Folder, "user.reg")
+        Dim regFile As String = Path.Combine(Path.GetTempPath(), "gsqlcmd-user.reg")
         File.WriteAllText(regFile, "Windows Registry Editor Version 5.00" & vbCrLf & vbCrLf & "[HKEY_CURRENT_USER\" & SubKey & "]" & vbCrLf &
             """ProductCode""=""TEST-CODE""" & vbCrLf & """FirstName""=""Jane""" & vbCrLf & """LastName""=""Doe""" & vbCrLf &
             """Email""=""jane@example.com""" & vbCrLf & """Company""=""Doe \""Q\"" Ltd""" & vbCrLf & """Country""=""US""" & vbCrLf &
             """Subscribe""=dword:0000000a" & vbCrLf, Text.Encoding.Unicode)
-        Dim result = RunWithServer("gsqlcmd /regfile=" & regFile)
+        Dim result = RunWithServer("gsqlcmd /regfile=gsqlcmd-user.reg")
         Assert.Equal("403", result.Item2.Trim())
         Assert.Contains("company=Doe ""Q"" Ltd", result.Item3)
         Assert.Contains("subscribe=10", result.Item3)
