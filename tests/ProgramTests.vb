@@ -113,6 +113,7 @@ Public Class ProgramTests
             """Email""=""jane@example.com""" & vbCrLf & """Company""=""Doe \""Q\"" Ltd""" & vbCrLf & """Country""=""US""" & vbCrLf &
             """Subscribe""=dword:0000000a" & vbCrLf, Text.Encoding.Unicode)
         Dim result = RunWithServer("gsqlcmd /regfile=gsqlcmd-user.reg")
+        File.Delete(regFile)
         Assert.Equal("403", result.Item2.Trim())
         Assert.Contains("company=Doe ""Q"" Ltd", result.Item3)
         Assert.Contains("subscribe=10", result.Item3)
