@@ -64,9 +64,9 @@ Class RegisterProductCmd
 
         Dim code As String
         Dim url As Uri
-        Dim p As String
+        Dim postData As String
         Dim act As String
-        Dim sRet As HttpStatusCode
+        Dim status As HttpStatusCode
         Dim productVersion As String = ""
         Select Case parameters.Mode
             Case CommandLineParameters.Modes.SaveToDB
@@ -116,11 +116,11 @@ Class RegisterProductCmd
         'posting the registration code
         act = Nothing
         url = New Uri("http://registration.example/reg/reg.php")
-        p = PackRegData(productVersion, code)
-        sRet = NetHelper.Download(url, p, act)
-        If sRet <> HttpStatusCode.OK Then
-            Environment.ExitCode = CInt(sRet)
-            Console.WriteLine(CInt(sRet))
+        postData = PackRegData(productVersion, code)
+        status = NetHelper.Download(url, postData, act)
+        If status <> HttpStatusCode.OK Then
+            Environment.ExitCode = CInt(status)
+            Console.WriteLine(CInt(status))
             Return
         End If
         DbRegRegistry.RegistrationCode = code
@@ -136,8 +136,8 @@ Class RegisterProductCmd
     End Sub
 
     Private Shared Sub ShowShortHelp()
-        Dim fv As Version = System.Reflection.Assembly.GetExecutingAssembly().GetName().Version
-        Console.WriteLine(My.Resources.Help, String.Format(Globalization.CultureInfo.InvariantCulture, "{0}.{1}", fv.Major, fv.Minor))
+        Dim version As Version = System.Reflection.Assembly.GetExecutingAssembly().GetName().Version
+        Console.WriteLine(My.Resources.Help, String.Format(Globalization.CultureInfo.InvariantCulture, "{0}.{1}", version.Major, version.Minor))
     End Sub
 
     Private Shared Function CanContinue(parameters As CommandLineParameters) As Boolean
