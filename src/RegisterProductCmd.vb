@@ -188,10 +188,7 @@ Class RegisterProductCmd
                 If Not CanContinue(parameters) Then
                     Return
                 End If
-                Select Case parameters.Mode
-                    Case Else
-                        ExecuteCommand(parameters)
-                End Select
+                ExecuteCommand(parameters)
             Catch e As Exception
                 Environment.ExitCode = 3
                 Console.WriteLine(e.Message)
