@@ -110,11 +110,7 @@ Namespace Galtario.Helpers
         Friend Shared Function GetAssemblyVersion(fileName As String) As String
             Dim path As String = IO.Path.Combine(InstallerHelper.GetAssemblyDirectory(), fileName)
             If Not IO.File.Exists(path) Then Return ""
-            Try
-                Return Reflection.AssemblyName.GetAssemblyName(path).Version.ToString()
-            Catch e As BadImageFormatException
-                Return ""
-            End Try
+            Return Reflection.AssemblyName.GetAssemblyName(path).Version.ToString()
         End Function
     End Class
 

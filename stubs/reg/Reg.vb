@@ -20,7 +20,7 @@ Module Reg
 
     Private Sub Import(fileName As String)
         Dim lines As String() = IO.File.ReadAllLines(fileName)
-        If lines.Length = 0 OrElse Not (lines(0) = "Windows Registry Editor Version 5.00" OrElse lines(0) = "REGEDIT4") Then
+        If lines.Length = 0 OrElse lines(0) <> "Windows Registry Editor Version 5.00" Then
             Throw New FormatException(fileName & " is not a registry file")
         End If
         Dim key As String = Nothing
